@@ -81,6 +81,7 @@ Public Class MyRS232
             ' The timer is stopped while bytes arrive and restarted after the batch. A partial
             ' message is therefore flushed only after Tau ms with no new data.
             MyTimer.Stop()
+            SyncLock RSInMsg
             Do
                 bytes = CType(MySerialPort.ReadByte(), Byte)
                 RSInMsg(RSInLen) = bytes
@@ -121,6 +122,7 @@ Public Class MyRS232
                 End Select
 
             Loop While (MySerialPort.BytesToRead <> 0)
+            End SyncLock
             MyTimer.Start()
 
 
@@ -227,10 +229,12 @@ Public Class MyRS232
     End Sub
 
     Private Sub MyTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyTimer.Elapsed
+        SyncLock RSInMsg
         If RSInLen > 0 Then
             RaiseEvent NewDataReceived(RSInLen, RSInMsg)
             RSInLen = 0
         End If
+        End SyncLock
     End Sub
 
 

@@ -84,7 +84,7 @@ Public Class MySerialTests
         Assert.ThrowsAny(Of IO.IOException)(Sub() Call New MyRS232().PortOpen("/tmp/ttyMySerialNone", 9600))
     End Sub
 
-    Private Function Receive(ByVal Delimiter() As Byte, ByVal Tau As Integer, ByVal ParamArray Chunks() As String) As String()
+    Private Function Receive(ByVal Delimiter() As Byte, ByVal Tau As Integer, ByVal Pause As Integer, ByVal ParamArray Chunks() As String) As String()
         Dim Got As New Collections.Concurrent.ConcurrentQueue(Of String)
         Dim Port As New MyRS232 With {.EndDelimiter = Delimiter, .EndDelimiterLen = Delimiter.Length, .NUTau = Tau}
 
@@ -93,8 +93,9 @@ Public Class MySerialTests
             Port.PortOpen(ProgramEnd, 9600)
             For Each Chunk In Chunks
                 Dev.Write(Chunk)
-                Threading.Thread.Sleep(300)
+                Threading.Thread.Sleep(Pause)
             Next
+            Threading.Thread.Sleep(300)
             Port.PortClose()
         End Using
         Return Got.ToArray()
@@ -102,10 +103,13 @@ Public Class MySerialTests
 
     <Fact>
     Public Sub ReceiveEndsMessagesAtDelimiterFullBufferOrSilence()
-        Assert.Equal({"A" & vbLf, "B" & vbLf}, Receive({10}, 5000, "A" & vbLf & "B" & vbLf))
-        Assert.Equal({"A" & vbCr & "B" & vbCrLf}, Receive({13, 10}, 5000, "A" & vbCr & "B" & vbCr, vbLf))
-        Assert.Equal({"X" & Chr(2) & Chr(1) & Chr(2) & Chr(3)}, Receive({1, 2, 3}, 5000, "X" & Chr(2), Chr(1) & Chr(2) & Chr(3)))
-        Assert.Equal({New String("a"c, 1024)}, Receive({}, 5000, New String("a"c, 1025)))
-        Assert.Equal({"A" & vbLf & "B", "C"}, Receive({}, 50, "A" & vbLf & "B", "C"))
+        Assert.Equal({"A" & vbLf, "B" & vbLf}, Receive({10}, 5000, 300, "A" & vbLf & "B" & vbLf))
+        Assert.Equal({"A" & vbCr & "B" & vbCrLf}, Receive({13, 10}, 5000, 300, "A" & vbCr & "B" & vbCr, vbLf))
+        Assert.Equal({"X" & Chr(2) & Chr(1) & Chr(2) & Chr(3)}, Receive({1, 2, 3}, 5000, 300, "X" & Chr(2), Chr(1) & Chr(2) & Chr(3)))
+        Assert.Equal({New String("a"c, 1024)}, Receive({}, 5000, 300, New String("a"c, 1025)))
+        Assert.Equal({"A" & vbLf & "B", "C"}, Receive({}, 50, 300, "A" & vbLf & "B", "C"))
+        ' Bytes that arrive while the silence timer flushes are neither lost nor repeated.
+        Dim Chunks = Enumerable.Range(0, 1000).Select(Function(i) ChrW(65 + i Mod 26).ToString()).ToArray()
+        Assert.Equal(String.Concat(Chunks), String.Concat(Receive({}, 5, 1, Chunks)))
     End Sub
 End Class
