@@ -136,7 +136,7 @@ Public Class MyRS232
 
 
     Public Sub SendMessage(ByVal MyText1 As String)
-        Dim msgt(1024) As Byte
+        Dim msgt(MyText1.Length + Delimiterlen) As Byte
         Dim d1 As Byte
         Dim i As UShort
         Dim j As UShort = 0

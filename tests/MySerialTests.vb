@@ -75,6 +75,7 @@ Public Class MySerialTests
             Assert.Equal("Send: 41 09 ", Sent("A" & vbTab))
             F.RadioButtonHEX.Checked = False
             Assert.Equal("Send: AT", Sent("AT"))
+            Assert.Equal("Send: " & New String("A"c, 1100), Sent(New String("A"c, 1100)))
             F.ButtonClose.PerformClick()
         End Using
     End Sub
