@@ -98,7 +98,7 @@ Public Class MyRS232
                 ' message.
                 Select Case Delimiterlen - 1
                     Case 0
-                        If bytes = Delimiter(0) Then
+                        If RSInLen > 0 AndAlso bytes = Delimiter(0) Then
                             RaiseEvent NewDataReceived(RSInLen, RSInMsg)
                             RSInLen = 0
                         End If
