@@ -47,7 +47,7 @@ Public Class MyRS232
         Try
             With MySerialPort
                 .PortName = Index
-                .BaudRate = CType(BRset.ToString, Integer)
+                .BaudRate = BRset
                 .Parity = Parity.None
                 .DataBits = 8
                 .StopBits = StopBits.One
@@ -137,7 +137,6 @@ Public Class MyRS232
 
     Public Sub SendMessage(ByVal MyText1 As String)
         Dim msgt(MyText1.Length + Delimiterlen) As Byte
-        Dim d1 As Byte
         Dim i As UShort
         Dim j As UShort = 0
         Dim k As Short
@@ -161,19 +160,14 @@ Public Class MyRS232
                 If MyText1(i) = "0" AndAlso y = False AndAlso i < MyText1.Length - 1 AndAlso MyText1(i + 1) = "x" Then
                     i += 2
                     key = Mid(MyText1, i + 1, 2)
-                    d1 = Val("&H" + key)
-                    d1 = Convert.ToByte(d1)
-                    msgt(j) = d1
+                    msgt(j) = Val("&H" + key)
                     ' This and the loop's Next step past both hex digits.
                     i += 1
                 Else
                     If MyText1(i) >= " " Then
-                        d1 = Asc(MyText1(i))
-                        msgt(j) = d1
+                        msgt(j) = Asc(MyText1(i))
                     Else
-
-                        d1 = Convert.ToByte(MyText1(i))
-                        msgt(j) = d1
+                        msgt(j) = Convert.ToByte(MyText1(i))
                     End If
                 End If
                 j += 1
