@@ -93,8 +93,8 @@ Public Class Form1
         Dim strng As String = "Receive: "
 
         If RadioButtonHEX.Checked Then
-            For Each d1 As Byte In Data
-                strng += String.Format("{0,2:X2} ", d1)
+            For Each DataByte As Byte In Data
+                strng += String.Format("{0,2:X2} ", DataByte)
             Next
         Else
             strng += System.Text.Encoding.UTF8.GetString(Data)

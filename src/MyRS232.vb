@@ -43,10 +43,10 @@ Public Class MyRS232
     End Property
 
 
-    Public Sub PortOpen(ByVal Index As String, ByVal BRset As Integer)
+    Public Sub PortOpen(ByVal PortName As String, ByVal BRset As Integer)
         Try
             With MySerialPort
-                .PortName = Index
+                .PortName = PortName
                 .BaudRate = BRset
                 .Parity = Parity.None
                 .DataBits = 8
@@ -142,22 +142,22 @@ Public Class MyRS232
         Dim k As Short
         Dim strng As String
         Dim key As String = ""
-        Dim y As Boolean
+        Dim inQuotes As Boolean
 
         If MyText1.Length > 0 Then
-            y = False
+            inQuotes = False
             For i = 0 To MyText1.Length - 1
 
                 If Asc(MyText1(i)) = 34 Then
-                    If y = False Then
-                        y = True
+                    If inQuotes = False Then
+                        inQuotes = True
                     Else
-                        y = False
+                        inQuotes = False
                     End If
                 End If
                 ' Outside double quotes, "0x" plus two hex digits becomes one byte. For example,
                 ' "AB0x0D" sends 41 42 0D.
-                If MyText1(i) = "0" AndAlso y = False AndAlso i < MyText1.Length - 1 AndAlso MyText1(i + 1) = "x" Then
+                If MyText1(i) = "0" AndAlso inQuotes = False AndAlso i < MyText1.Length - 1 AndAlso MyText1(i + 1) = "x" Then
                     i += 2
                     key = Mid(MyText1, i + 1, 2)
                     msgt(j) = Val("&H" + key)
@@ -222,7 +222,7 @@ Public Class MyRS232
 
     End Sub
 
-    Private Sub MyTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyTimer.Elapsed
+    Private Sub MyTimer_Elapsed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyTimer.Elapsed
         SyncLock RSInMsg
         If RSInLen > 0 Then
             RaiseEvent NewDataReceived(RSInLen, RSInMsg)
