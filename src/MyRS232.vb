@@ -148,7 +148,7 @@ Public Class MyRS232
             inQuotes = False
             For i = 0 To MyText1.Length - 1
 
-                If Asc(MyText1(i)) = 34 Then
+                If MyText1(i) = ControlChars.Quote Then
                     If inQuotes = False Then
                         inQuotes = True
                     Else
